@@ -717,27 +717,6 @@ internal unsafe partial class Module1
         }
     }
 
-    internal static void* flexray_lookup(flexelT* topnode, uint key)
-    {
-        uint level = 0;
-        flexelT* lookloc = topnode;
-        while (true)
-        {
-            uint children = (uint)*(int*)((byte*)lookloc + 4);
-            if (children == 0)
-            {
-                break;
-            }
-            lookloc = (flexelT*)((key >> ((3 - (int)level) << 3) & 255) * 8 + children);
-            level = level + 1;
-            if (level >= 4)
-            {
-                break;
-            }
-        }
-        return (void*)*(int*)((byte*)lookloc + 4);
-    }
-
     internal static void* flexray_toggle(flexelT* topnode, uint key, void* newleaf)
     {
         void* removed;

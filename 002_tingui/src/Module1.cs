@@ -3,6 +3,7 @@ using System.Runtime.InteropServices;
 using System.Security;
 using System.Windows.Forms;
 using tingui;
+using tinlib;
 
 
 unsafe partial class Module1
@@ -149,6 +150,83 @@ unsafe partial class Module1
 }
 
 
+internal static void *flexray_lookup(flexelT *topnode, uint key)
+{
+  uint level = 0;
+  flexelT *lookloc = topnode;
+  while (true)
+    {
+      nint children = lookloc->RealSz;
+      if (children == 0)
+        {
+          break;
+        }
+      lookloc = (flexelT *)children + ((key >> ((3 - (int)level) << 3)) & 255);
+      level = level + 1;
+      if (level >= 4)
+        {
+          break;
+        }
+    }
+  return (void *)lookloc->RealSz;
+}
+
+
+/* Frees the 256 nodes at node and all below them; at level 4 node is a leaf, handed to leafkill. */
+internal static void fl(nint node, int level, delegate*<void*, void> leafkill)
+{
+  flexelT *kids = (flexelT *)node;
+  int i;
+
+  if(level == 4)
+    {
+      leafkill((void *)node);
+      return;
+    }
+  for(i=0; i<256; i++)
+    {
+      if(kids[i].RealSz != 0) fl(kids[i].RealSz, level+1, leafkill);
+    }
+  delete(kids);
+}
+
+
+internal static void flexray_insert(flexelT *topnode, uint key, void *newleaf)
+{
+  flexelT *node = topnode;
+  uint bytes = (uint)(256*sizeof(flexelT));
+  int level;
+
+  for(level=0; level<4; level++)
+    {
+      if(node->RealSz == 0)
+        {
+          node->RealSz = (nint)memset(operator_new(bytes), 0, bytes);
+        }
+      node = (flexelT *)node->RealSz + ((key >> ((3 - level) << 3)) & 255);
+    }
+  node->RealSz = (nint)newleaf;
+  topnode->sz = 1;
+}
+
+
+internal static void *flexray_remove(flexelT *topnode, uint key)
+{
+  flexelT *node = topnode;
+  void *res;
+  int level;
+
+  for(level=0; level<4; level++)
+    {
+      if(node->RealSz == 0) return(null);
+      node = (flexelT *)node->RealSz + ((key >> ((3 - level) << 3)) & 255);
+    }
+  res = (void *)node->RealSz;
+  node->RealSz = 0;
+  return(res);
+}
+
+
 internal static void *flexray_toggle(flexelT *topnode, uint key, void *newleaf)
 {
   void *res = null;
@@ -174,7 +252,7 @@ internal static flexelT *flexray_create()
 {
   flexelT *topnode;
 
-  topnode = ((flexelT *)operator_new(8));
+  topnode = ((flexelT *)operator_new((uint)sizeof(flexelT)));
   topnode->sz=0;
   topnode->RealSz=0;
   return(topnode);
@@ -234,6 +312,22 @@ internal static double AngleSpread(double X1, double Y1, double XVert, double YV
 	 Diff=Ang2-Ang1;
 
 	 return(Diff);
+}
+
+/* Twice the signed area of a, b, c: above 0 when c lies left of the line from a to b. */
+internal static double orient(XYZType *a, XYZType *b, XYZType *c)
+{
+	 return (b->x-a->x)*(c->y-a->y)-(b->y-a->y)*(c->x-a->x);
+}
+
+/* Above 0 when d lies inside the circle through a, b, c (counterclockwise), 0 when on it. */
+internal static double incircle(XYZType *a, XYZType *b, XYZType *c, XYZType *d)
+{
+	 double adx=a->x-d->x, ady=a->y-d->y;
+	 double bdx=b->x-d->x, bdy=b->y-d->y;
+	 double cdx=c->x-d->x, cdy=c->y-d->y;
+
+	 return (adx*adx+ady*ady)*(bdx*cdy-cdx*bdy)+(bdx*bdx+bdy*bdy)*(cdx*ady-adx*cdy)+(cdx*cdx+cdy*cdy)*(adx*bdy-bdx*ady);
 }
 
 
@@ -522,6 +616,15 @@ internal static VectT *FreeSortVect(VectT *Vec)
    return (VectT *)0;
 }
 
+internal static VectT *CreateSortVect(int sz)
+{
+   VectT *Vec = (VectT *)operator_new((uint)sizeof(VectT));
+
+   Vec->sz = sz;
+   Vec->Vect = (int *)operator_new((uint)(sz*sizeof(int)));
+   return Vec;
+}
+
 
 
 
@@ -568,6 +671,50 @@ internal static void TraverseZone(VectT *SVect, plist_class *PList, CubeT *Zone,
 		Treeverse(SVect, PList, Zone, 0, SVsz-1, 0, outray);
 	}
 	else outray->sz=0;
+}
+
+/* Orders SVect->Vect[lo..hi] as a kd tree: the middle entry splits the rest by x at even depths
+   and by y at odd ones, lower values before it and higher after. */
+internal static void Treesort(VectT *SVect, plist_class *PList, int lo, int hi, uint depth)
+{
+	int *V = SVect->Vect;
+	int mid = (lo+hi)/2;
+	int first = lo, last = hi, store, i;
+	double pivot;
+
+	while(first < last)
+	{
+		QSwapI(V, (first+last)/2, last);
+		pivot = ((double *)(PList->pt + V[last]))[depth%2];
+		store = first;
+		for(i=first; i<last; i++)
+		{
+			if(((double *)(PList->pt + V[i]))[depth%2] < pivot) QSwapI(V, i, store++);
+		}
+		QSwapI(V, store, last);
+		if(store < mid) first = store+1;
+		else if(store > mid) last = store-1;
+		else break;
+	}
+	if(lo < mid) Treesort(SVect, PList, lo, mid-1, depth+1);
+	if(mid < hi) Treesort(SVect, PList, mid+1, hi, depth+1);
+}
+
+/* Walks the kd tree of Treesort, putting in outray the points inside Zone by x and y; the call
+   at depth 0 empties outray first. */
+internal static void Treeverse(VectT *SVect, plist_class *PList, CubeT *Zone, int lo, int hi, uint depth, VectT *outray)
+{
+	int mid = (lo+hi)/2;
+	XYZType *pt = PList->pt + SVect->Vect[mid];
+	double split = ((double *)pt)[depth%2];
+
+	if(depth == 0) outray->sz = 0;
+	if(Zone->OriginPt[0]<=pt->x && pt->x<=Zone->EndPt[0] && Zone->OriginPt[1]<=pt->y && pt->y<=Zone->EndPt[1])
+	{
+		outray->Vect[outray->sz++] = SVect->Vect[mid];
+	}
+	if(lo < mid && Zone->OriginPt[depth%2] <= split) Treeverse(SVect, PList, Zone, lo, mid-1, depth+1, outray);
+	if(mid < hi && split <= Zone->EndPt[depth%2]) Treeverse(SVect, PList, Zone, mid+1, hi, depth+1, outray);
 }
 
 internal static void create_blank_poly(polyT *p, int numofsides)
@@ -662,6 +809,39 @@ internal static void line_free(lineT *line)
 {
 }
 
+/* Adds line to the list of lines that start at its point mate, the leaf of line_tree at that key. */
+internal static void shovel_line(flexelT *line_tree, lineT *line)
+{
+	linelistT *lines = (linelistT *)flexray_lookup(line_tree, line->mate);
+
+	if(lines == null)
+	{
+		lines = (linelistT *)operator_new((uint)sizeof(linelistT));
+		lines->max = 0;
+		lines->array = null;
+		flexray_insert(line_tree, line->mate, lines);
+	}
+	linelist_realloc(lines, lines->max+1);
+	lines->array[lines->max-1] = line;
+}
+
+/* Takes line out of its list in line_tree, if it is there. */
+internal static void flexray_delete(flexelT *line_tree, lineT *line)
+{
+	linelistT *lines = (linelistT *)flexray_lookup(line_tree, line->mate);
+	int i;
+
+	for(i=0; lines != null && i<lines->max; i++)
+	{
+		if(lines->array[i] == line)
+		{
+			lines->array[i] = lines->array[lines->max-1];
+			linelist_realloc(lines, lines->max-1);
+			return;
+		}
+	}
+}
+
 
 internal static void wall_draw(brickT *loop_wall, plist_class *points, int color)
 {
@@ -675,10 +855,10 @@ internal static void wall_draw(brickT *loop_wall, plist_class *points, int color
 	vertex = loop_wall;
 	do
 	{
-		br = vertex->cent;
+		br = vertex->line;
 		pt1 = ps + br->mate;
 		pt2 = ps + br->address;
-		if(br->state == 2)
+		if(br->state == lstateT.closed)
 		{
 			color = 1;
 		}
@@ -686,7 +866,7 @@ internal static void wall_draw(brickT *loop_wall, plist_class *points, int color
 		{
 			color = 2;
 		}
-		vertex = vertex->loop;
+		vertex = vertex->next;
 		i++;
 	} while(vertex != loop_wall);
 	return;
@@ -710,7 +890,7 @@ internal static uint wall_count(brickT *loop_wall)
 
 	do
 	{
-		vertex = vertex->loop;
+		vertex = vertex->next;
 		cnt++;
 	} while(vertex != loop_wall);
 
@@ -723,13 +903,19 @@ internal static void lines_kill(void *lines)
 	return;
 }
 
+internal static void gi(linelistT *lines)
+{
+	delete(lines->array);
+	delete(lines);
+}
+
 
 
 
 
 internal static void linelist_realloc(linelistT *lines, int nlines)
 {
-	lines->array = (lineT **)realloc((void *)lines->array, (uint)(nlines*4));
+	lines->array = (lineT **)realloc((void *)lines->array, (uint)(nlines*sizeof(lineT *)));
 	lines->max = nlines;
 }
 
@@ -785,7 +971,7 @@ internal static brickT *wall_prev(brickT *loop_wall)
 	{
 	   do
 	   {
-		   vertex=vertex->loop;
+		   vertex=vertex->next;
 	   } while(vertex != loop_wall);
 	}
 
@@ -798,6 +984,13 @@ internal static void *plist_destroy(plist_class *Space, uint flag)
     ResetPList(Space);
     if((flag & 1) != 0) delete(Space);
 	return (void *)Space;
+}
+
+internal static plist_class *plist_create(plist_class *Space, int numpoints)
+{
+	Space->max = numpoints;
+	Space->pt = (XYZType *)operator_new((uint)(numpoints*sizeof(XYZType)));
+	return Space;
 }
 
 internal static void InitLowestX()
@@ -818,7 +1011,7 @@ internal static long time64(long* _Time)
 
 
 [STAThreadAttribute]
-internal static int main(string[] args)
+internal static int Main(string[] args)
 {
 	int ret_main;
 	Application.EnableVisualStyles();

@@ -122,43 +122,6 @@ public class tinner_class : IDisposable
 
 
     /// <summary>
-    /// Reserves a block the size of plist_class, passes it with new_numpoints to Module1.hy and
-    /// keeps that call's result as points. If the call throws, constructed stays false and the
-    /// finally block hands the block to Module1.delete before the exception propagates; a null
-    /// allocation leaves points null.
-    /// </summary>
-    unsafe public void
-    allocate_points(
-        int new_numpoints)
-    {
-        plist_class* new_points;
-        plist_class* result;
-        bool constructed = false;
-
-        new_points = (plist_class *)Module1.@new( (uint)sizeof(plist_class));
-
-        try
-        {
-
-            if (new_points != null)
-                result = Module1.hy(new_points, new_numpoints);
-            else
-                result = null;
-
-            constructed = true;
-        }
-        finally
-        {
-            if (!constructed)
-                Module1.delete((void*)new_points);
-        }
-
-        points = result;
-
-        return;
-    }
-
-    /// <summary>
     /// Overwrites the coordinates of point pdex in place, stepping 32 bytes per point; pdex must be
     /// below the count given to allocate_points, as nothing checks it.
     /// </summary>

@@ -67,7 +67,7 @@ namespace tingui
       }
       public unsafe void generate_random_points(tinner_class tinner, int numpoints) {
       { 
-         long rsd = Module1.time(0);
+         long rsd = Module1.time(null);
          int ii; double per;double yk;double xk;
          // Seeding from the clock gives each run a different point set.
          Module1.srand((uint)rsd);
@@ -140,6 +140,42 @@ namespace tingui
       private void launch_button_Click(System.Object sender, System.EventArgs e) {
       { 
          this.openfile_dialog.ShowDialog(this);
+      }
+      }
+
+      /// <summary>
+      /// Reads the chosen file through the C runtime, a point x y z a line with spaces, tabs or
+      /// commas between; a line that holds no three numbers, such as a header, is passed over.
+      /// The TIN of those points is listed in the box.
+      /// </summary>
+      private unsafe void openfile_dialog_FileOk(System.Object sender, System.ComponentModel.CancelEventArgs e) {
+      { 
+         sbyte* filename = stackalloc sbyte[this.openfile_dialog.FileName.Length*4+1];
+         sbyte* mode = stackalloc sbyte[2];
+         sbyte* line = stackalloc sbyte[1024];
+         _iobuf* file;
+         double x, y, z;
+         System.Globalization.CultureInfo invariant = System.Globalization.CultureInfo.InvariantCulture;
+         System.Collections.Generic.List<double> xyz = new System.Collections.Generic.List<double>();
+         tinner_class tinner = new tinner_class();
+         convert_string(this.openfile_dialog.FileName, filename);
+         convert_string("r", mode);
+         file = Module1.fopen(filename, mode);
+         if(file==null) return;
+         while(Module1.fgets(line, 1024, file)!=null){
+            string[] words = new string(line).Split(new char[] {' ', '\t', ',', '\r', '\n'}, StringSplitOptions.RemoveEmptyEntries);
+            if(words.Length>=3 && double.TryParse(words[0], System.Globalization.NumberStyles.Float, invariant, out x)
+               && double.TryParse(words[1], System.Globalization.NumberStyles.Float, invariant, out y)
+               && double.TryParse(words[2], System.Globalization.NumberStyles.Float, invariant, out z)){
+               xyz.Add(x); xyz.Add(y); xyz.Add(z);
+            }
+         }
+         Module1.fclose(file);
+         tinner.allocate_points(xyz.Count/3);
+         for(int ii = 0; ii<xyz.Count/3; ii++) tinner.set_point((uint)ii, xyz[3*ii], xyz[3*ii+1], xyz[3*ii+2]);
+         tinner.generate_tin(1e6);
+         print_triangles(tinner);
+         tinner.Dispose();
       }
       }
    }

@@ -46,7 +46,7 @@ namespace tinlib
                     XYZType* cur_point;
                     // Each stored index is an offset in XYZType records, not in doubles, and each
                     // record is copied as three contiguous doubles in x, y, z order.
-                    XYZType* base_point = ((XYZType*)(this.points->XYZ_holder.doubles_list));/* this is just an alias for efficiency*/
+                    XYZType* base_point = ((XYZType*)(this.points->pt));/* this is just an alias for efficiency*/
                     for(jj = 0; (jj<3); jj++)
                     {
                         cur_point = ((XYZType*)base_point + pHolder->__overloading.i[jj]);
@@ -90,11 +90,44 @@ namespace tinlib
             }
         }
         /// <summary>
+        /// Reserves a block the size of plist_class, passes it with new_numpoints to
+        /// Module1.plist_create and keeps that call's result as points. If the call throws,
+        /// constructed stays false and the finally block hands the block to Module1.delete before
+        /// the exception propagates; a null allocation leaves points null.
+        /// </summary>
+        public unsafe void allocate_points(int new_numpoints) {
+            plist_class* new_points;
+            plist_class* result;
+            bool constructed = false;
+
+            new_points = (plist_class *)Module1.operator_new( (uint)sizeof(plist_class));
+
+            try
+            {
+
+                if (new_points != null)
+                    result = Module1.plist_create(new_points, new_numpoints);
+                else
+                    result = null;
+
+                constructed = true;
+            }
+            finally
+            {
+                if (!constructed)
+                    Module1.delete((void*)new_points);
+            }
+
+            points = result;
+
+            return;
+        }
+        /// <summary>
         /// Has no bounds check: pdex must be below the number of allocated points.
         /// </summary>
         public unsafe void set_point(uint pdex, double xval, double yval, double zval) {
             XYZType * result;
-            { result = (XYZType *)(this.points->XYZ_holder.doubles_list) + pdex;
+            { result = (XYZType *)(this.points->pt) + pdex;
                (result->x) = xval;
                (result->y) = yval;
                (result->z) = zval;
@@ -105,20 +138,20 @@ namespace tinlib
         /// </summary>
         public unsafe void get_point(uint pdex, ref double xval, ref double yval, ref double zval) {
             XYZType * result;
-            { result = (XYZType *)(this.points->XYZ_holder.doubles_list) + pdex;
+            { result = (XYZType *)(this.points->pt) + pdex;
                xval = result->x;
                yval = result->y;
                zval = result->z;
             }
         }
-        public unsafe uint get_num_points() {
+        public unsafe uint num_points { get {
             {
                 uint count;
                 // A null point list counts as empty, so this works before allocation and after
                 // clear.
                 if((this.points!=null))
                 {
-                    count = (uint)((uint)(this.points->XYZ_holder.count));
+                    count = (uint)((uint)(this.points->max));
                 }
                 else
                 {
@@ -126,16 +159,16 @@ namespace tinlib
                 }
                 return (uint)count;
             }
-        }
+        } }
         /// <summary>
-        /// Passes each triangle's three point indexes and a fixed 4 to draw_triangle, expecting
+        /// Passes each triangle's three point indexes and a fixed 4 to triangle_draw, expecting
         /// every number below num_triangles to resolve in tri_tree.
         /// </summary>
         public unsafe void draw_triangles() {
             for(uint ii = (uint )0; ii<this.num_triangles; ii++)
             {
                 triT* pHolder = ((triT*)(Module1.flexray_lookup(this.tri_tree, ii)));
-                Module1.draw_triangle(this.points, pHolder->__overloading.i[0], pHolder->__overloading.i[1], pHolder->__overloading.i[2], 4);
+                Module1.triangle_draw(this.points, pHolder->__overloading.i[0], pHolder->__overloading.i[1], pHolder->__overloading.i[2], 4);
             }
         }
         /// <summary>
@@ -145,12 +178,136 @@ namespace tinlib
         public unsafe void clear() {
             { sort = Module1.FreeSortVect(sort);
                paramv = Module1.FreeSortVect(paramv);
-               if((points!=null)) { Module1.delete_plist(points, 1u); points = null;}
-               loop_wall = Module1.free_stack(loop_wall);
-               if((line_tree!=null)) { Module1.flexray_destroy(line_tree, (delegate*<void*, void>)(&Module1.destroy_line_item)); line_tree = null;};
-               if((tri_tree!=null)) { Module1.flexray_destroy(tri_tree, (delegate*<void*, void>)(&Module1.destroy_tri_item)); tri_tree = null;};
+               if((points!=null)) { Module1.plist_destroy(points, 1u); points = null;}
+               loop_wall = Module1.wall_prev(loop_wall);
+               if((line_tree!=null)) { Module1.flexray_destroy(line_tree, (delegate*<void*, void>)(&Module1.lines_kill)); line_tree = null;};
+               if((tri_tree!=null)) { Module1.flexray_destroy(tri_tree, (delegate*<void*, void>)(&Module1.triangle_free)); tri_tree = null;};
                num_triangles = (uint )0;
             }
+        }
+        /// <summary>
+        /// Makes the Delaunay TIN of the points by x and y in place of any earlier one. Open lines
+        /// wait in line_tree and the loop_wall ring, each open on its left; each is closed by the
+        /// point on that side that subtends the largest angle and lies within max of it. A point at
+        /// the place of a lower-numbered one is left out.
+        /// </summary>
+        public unsafe void generate_tin(double max) {
+            uint n = num_points;
+            uint ii, jj, seed = 0, mate = 0;
+            double best = -1, dist;
+            border_segment_max = max;
+            if((tri_tree==null)) tri_tree = Module1.flexray_create(); else Module1.flexray_destroy(tri_tree, (delegate*<void*, void>)(&Module1.triangle_free));
+            if((line_tree==null)) line_tree = Module1.flexray_create(); else Module1.flexray_destroy(line_tree, (delegate*<void*, void>)(&Module1.lines_kill));
+            if((loop_wall==null))
+            { loop_wall = (brickT *)(Module1.operator_new((uint)sizeof(brickT)));
+               loop_wall->line = null;
+               loop_wall->next = loop_wall;
+               loop_wall->prev = loop_wall;
+            }
+            num_triangles = (uint )0;
+            if(n==0) return;
+            sort = Module1.CreateSortVect((int)n);
+            paramv = Module1.CreateSortVect((int)n);
+            for(ii = 0; ii<n; ii++) sort->Vect[ii] = (int)ii;
+            Module1.Treesort(sort, points, 0, (int)n-1, 0);
+            Module1.plist_blankrefs(points);
+            for(ii = 0; ii<n; ii++)
+            {
+                XYZType* pnt = points->pt + ii;
+                Module1.CubeT zone;
+                Module1.SetCube(pnt->x, pnt->y, 0, pnt->x, pnt->y, 0, &zone);
+                Module1.TraverseZone(sort, points, &zone, paramv);
+                for(jj = 0; jj<paramv->sz; jj++) if(paramv->Vect[jj]<ii) pnt->refl = 1;
+            }
+            /* the first point with another within max, and its nearest: an edge of the TIN, open on both sides */
+            for(ii = 0; ii<n && best<0; ii++)
+            {
+                for(jj = 0; jj<n && points->pt[ii].refl==0; jj++)
+                {
+                    if(jj==ii || points->pt[jj].refl!=0) continue;
+                    dist = Module1.Hypot(points->pt[jj].x-points->pt[ii].x, points->pt[jj].y-points->pt[ii].y);
+                    if(dist<=max && (best<0 || dist<best)) { best = dist; seed = ii; mate = jj; }
+                }
+            }
+            if(best<0) return;
+            PushLine(Module1.line_create(seed, mate, lstateT.open));
+            PushLine(Module1.line_create(mate, seed, lstateT.open));
+            while(loop_wall->next!=loop_wall)
+            {
+                lineT* edge;
+                triT* tri;
+                int apex;
+                loop_wall = loop_wall->next;
+                edge = loop_wall->line;
+                PopLine();
+                if(edge->state!=lstateT.open) continue;
+                apex = find_apex(edge->mate, edge->address);
+                if(apex<0) continue;
+                tri = (triT*)(Module1.operator_new((uint)sizeof(triT)));
+                tri->__overloading.i[0] = (int)edge->mate;
+                tri->__overloading.i[1] = (int)edge->address;
+                tri->__overloading.i[2] = apex;
+                Module1.flexray_insert(tri_tree, num_triangles, tri);
+                num_triangles++;
+                close_or_push(edge->address, (uint)apex);
+                close_or_push((uint)apex, edge->mate);
+            }
+        }
+        /// <summary>
+        /// The point left of the line from a to b, within border_segment_max of it, that subtends
+        /// the largest angle, or -1. Of points on one circle with a and b, it is the one that fans
+        /// the circle's polygon from its lowest-numbered point, so each polygon is split once.
+        /// </summary>
+        private unsafe int find_apex(uint a, uint b) {
+            XYZType* pa = points->pt + a;
+            XYZType* pb = points->pt + b;
+            XYZType* pc;
+            Module1.CubeT zone;
+            int ii, cc, nn = 0, apex = -1, low, next_b, next_a;
+            double spread, best = 0;
+            Module1.SetBox(pa->x, pa->y, pb->x, pb->y, &zone);
+            Module1.SortCube(&zone);
+            Module1.BorderCube(&zone, border_segment_max);
+            Module1.TraverseZone(sort, points, &zone, paramv);
+            for(ii = 0; ii<paramv->sz; ii++)
+            {
+                cc = paramv->Vect[ii];
+                pc = points->pt + cc;
+                if(pc->refl!=0 || Module1.orient(pa, pb, pc)<=0 || Module1.line_near_point(pa->x, pa->y, pb->x, pb->y, border_segment_max, pc->x, pc->y)==0) continue;
+                paramv->Vect[nn++] = cc;
+                spread = Module1.AngleSpread(pa->x, pa->y, pc->x, pc->y, pb->x, pb->y);
+                /* angles closer than 1e-7 are told apart exactly */
+                if(apex<0 || spread>best+1e-7 || (spread>best-1e-7 && Module1.incircle(pa, pb, points->pt+apex, pc)>0)) { apex = cc; best = spread; }
+            }
+            low = next_b = next_a = apex;
+            for(ii = 0; ii<nn; ii++)
+            {
+                cc = paramv->Vect[ii];
+                pc = points->pt + cc;
+                if(cc==apex || Module1.incircle(pa, pb, points->pt+apex, pc)!=0) continue;
+                if(cc<low) low = cc;
+                if(Module1.orient(pa, pc, points->pt+next_b)>0) next_b = cc;
+                if(Module1.orient(pb, pc, points->pt+next_a)<0) next_a = cc;
+            }
+            if(apex<0 || (low<a && low<b)) return low;
+            return (a<b) ? next_b : next_a;
+        }
+        /// <summary>
+        /// A new triangle's side from p to q: closes the open line from p to q that waited for this
+        /// triangle, or else pushes the line from q to p, open on the other side.
+        /// </summary>
+        private unsafe void close_or_push(uint p, uint q) {
+            linelistT* lines = (linelistT*)(Module1.flexray_lookup(this.line_tree, p));
+            for(int ii = 0; lines!=null && ii<lines->max; ii++)
+            {
+                if(lines->array[ii]->address==q)
+                {
+                    lines->array[ii]->state = lstateT.closed;
+                    Module1.flexray_delete(this.line_tree, lines->array[ii]);
+                    return;
+                }
+            }
+            PushLine(Module1.line_create(q, p, lstateT.open));
         }
         /// <summary>
         /// class initer!
@@ -176,7 +333,7 @@ namespace tinlib
             {
                 brickT * vox;
                 brickT * newbrick;
-                { newbrick = (brickT *)(Module1.@new((uint)sizeof(brickT)));
+                { newbrick = (brickT *)(Module1.operator_new((uint)sizeof(brickT)));
                    newbrick->line = newline;
                 }
                 vox = this.loop_wall;
