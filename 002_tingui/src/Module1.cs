@@ -212,17 +212,9 @@ internal static void flexray_insert(flexelT *topnode, uint key, void *newleaf)
 
 internal static void *flexray_remove(flexelT *topnode, uint key)
 {
-  flexelT *node = topnode;
-  void *res;
-  int level;
+  void *res = flexray_lookup(topnode, key);
 
-  for(level=0; level<4; level++)
-    {
-      if(node->RealSz == 0) return(null);
-      node = (flexelT *)node->RealSz + ((key >> ((3 - level) << 3)) & 255);
-    }
-  res = (void *)node->RealSz;
-  node->RealSz = 0;
+  if(res != null) flexray_insert(topnode, key, null);
   return(res);
 }
 

@@ -222,7 +222,8 @@ namespace tinlib
             /* the first point with another within max, and its nearest: an edge of the TIN, open on both sides */
             for(ii = 0; ii<n && best<0; ii++)
             {
-                for(jj = 0; jj<n && points->pt[ii].refl==0; jj++)
+                if(points->pt[ii].refl!=0) continue;
+                for(jj = 0; jj<n; jj++)
                 {
                     if(jj==ii || points->pt[jj].refl!=0) continue;
                     dist = Module1.Hypot(points->pt[jj].x-points->pt[ii].x, points->pt[jj].y-points->pt[ii].y);
