@@ -21,7 +21,7 @@ public unsafe class tinner_tests
         return tinner;
     }
 
-    static List<uint[]> triangles(tinner_class tinner)
+    public static List<uint[]> triangles(tinner_class tinner)
     {
         List<uint[]> tris = new List<uint[]>();
         uint v0 = 0, v1 = 0, v2 = 0;

@@ -145,9 +145,9 @@ Partial Public Class tinner_form
                 tinner.get_point(a, ax, ay, az)
                 tinner.get_point(b, bx, by, bz)
                 tinner.get_point(c, cx, cy, cz)
-                grx.DrawLine(red_pen, ax, ay, bx, by)
-                grx.DrawLine(red_pen, bx, by, cx, cy)
-                grx.DrawLine(red_pen, cx, cy, ax, ay)
+                grx.DrawLine(red_pen, CSng(ax), CSng(ay), CSng(bx), CSng(by))
+                grx.DrawLine(red_pen, CSng(bx), CSng(by), CSng(cx), CSng(cy))
+                grx.DrawLine(red_pen, CSng(cx), CSng(cy), CSng(ax), CSng(ay))
             Else
                 Console.WriteLine("Error, no triangle at index:{0}.", i)
             End If

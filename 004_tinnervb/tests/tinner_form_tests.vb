@@ -1,0 +1,108 @@
+''' <summary>
+''' tinner_form's three buttons, clicked in their order on a shown window; they run under Xvfb.
+''' </summary>
+Public Class tinner_form_tests
+
+    Private Shared Function shown_form() As tinner_form
+        Dim form As New tinner_form()
+        form.Show()
+        Application.DoEvents()
+        Return form
+    End Function
+
+    Private Shared Function control(ByVal form As tinner_form, ByVal name As String) As Control
+        Return form.Controls.Find(name, True)(0)
+    End Function
+
+    Private Shared Function tinner(ByVal form As tinner_form) As tinner_class
+        Return GetType(tinner_form).GetField("tinner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form)
+    End Function
+
+    Private Shared Function points(ByVal tin As tinner_class) As List(Of Double())
+        Dim xyz As New List(Of Double())
+        For i As Integer = 0 To tin.num_points - 1
+            Dim x As Double = 0, y As Double = 0, z As Double = 0
+            tin.get_point(i, x, y, z)
+            xyz.Add(New Double() {x, y, z})
+        Next
+        Return xyz
+    End Function
+
+    Private Shared Function triangles(ByVal tin As tinner_class) As List(Of UInteger())
+        Dim tris As New List(Of UInteger())
+        Dim a As UInteger = 0, b As UInteger = 0, c As UInteger = 0
+        For i As Integer = 0 To tin.num_triangles - 1
+            Assert.Equal(1, tin.get_triangle_indexes(i, a, b, c))
+            tris.Add(New UInteger() {a, b, c})
+        Next
+        Return tris
+    End Function
+
+    <Fact>
+    Public Sub generate_points_puts_a_hundred_in_the_picture_box_and_turns_make_tin_on()
+        Using form As tinner_form = shown_form()
+            Dim maketin As Control = control(form, "maketin_button"), print As Control = control(form, "print_triangles_button")
+            Assert.False(maketin.Enabled)
+            Assert.False(print.Enabled)
+
+            CType(control(form, "getpoints_button"), Button).PerformClick()
+            Dim box As Rectangle = control(form, "plot_box").ClientRectangle
+            Dim xyz As List(Of Double()) = points(tinner(form))
+
+            Assert.True(maketin.Enabled)
+            Assert.False(print.Enabled)
+            Assert.Equal(100, xyz.Count)
+            Assert.All(xyz, Sub(p) Assert.True(box.Contains(p(0), p(1)) AndAlso p(2) >= 0 AndAlso p(2) < 1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub make_tin_paints_2n_h_2_red_triangles_over_the_distinct_points_and_the_same_tin_again()
+        Using form As tinner_form = shown_form(), plot As New Bitmap(600, 400)
+            Dim maketin As Button = control(form, "maketin_button"), print As Control = control(form, "print_triangles_button")
+            Dim tin As tinner_class = tinner(form)
+            CType(control(form, "getpoints_button"), Button).PerformClick()
+            maketin.PerformClick()
+            Dim distinct As List(Of Double()) = points(tin).GroupBy(Function(p) Tuple.Create(p(0), p(1))).Select(Function(g) g.First()).ToList()
+            Dim orient As Func(Of Double(), Double(), Double(), Double) = Function(a, b, c) (b(0) - a(0)) * (c(1) - a(1)) - (b(1) - a(1)) * (c(0) - a(0))
+            Dim hull As Integer = distinct.Where(Function(p) distinct.Any(Function(q) q IsNot p AndAlso distinct.All(Function(r) orient(p, q, r) >= 0))).Count()
+            Dim tris As List(Of UInteger()) = triangles(tin)
+
+            Assert.True(print.Enabled)
+            Assert.Equal(2 * distinct.Count - hull - 2, tris.Count)
+            Using grx As Graphics = Graphics.FromImage(plot)
+                GetType(tinner_form).GetMethod("plot_box_Paint", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, New Object() {form, New PaintEventArgs(grx, New Rectangle(0, 0, 600, 400))})
+            End Using
+            Assert.Contains(Color.Red.ToArgb(), Enumerable.Range(0, 600 * 400).Select(Function(i) plot.GetPixel(i Mod 600, i \ 600).ToArgb()))
+            maketin.PerformClick()
+            Assert.Equal(tris, triangles(tin))
+            CType(control(form, "getpoints_button"), Button).PerformClick()
+            Assert.False(print.Enabled)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub print_shows_a_window_of_one_line_per_triangle()
+        Using form As tinner_form = shown_form()
+            Dim text As String = Nothing
+            Dim close As New Timer() With {.Interval = 100}
+            AddHandler close.Tick, Sub(sender, e)
+                                       Dim shown As tinner_form.textform = Application.OpenForms.OfType(Of tinner_form.textform)().FirstOrDefault()
+                                       If shown Is Nothing Then Return
+                                       text = shown.tex.Text
+                                       shown.Close()
+                                   End Sub
+            CType(control(form, "getpoints_button"), Button).PerformClick()
+            CType(control(form, "maketin_button"), Button).PerformClick()
+            close.Start()
+            CType(control(form, "print_triangles_button"), Button).PerformClick()
+            close.Stop()
+            Dim lines As String() = text.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+
+            Assert.Equal(CInt(tinner(form).num_triangles), lines.Length)
+            Assert.All(lines, Sub(line) Assert.Equal(3, line.Split(New String() {"(x:"}, StringSplitOptions.None).Length - 1))
+            Assert.StartsWith("triangle 0: (x:", lines(0))
+        End Using
+    End Sub
+
+End Class
