@@ -33,6 +33,29 @@ public unsafe class tinner_tests
         return tris;
     }
 
+    public static List<double[]> points(tinner_class tinner)
+    {
+        List<double[]> xyz = new List<double[]>();
+        for (uint ii = 0; ii < tinner.num_points; ii++)
+        {
+            double x = 0, y = 0, z = 0;
+            tinner.get_point(ii, ref x, ref y, ref z);
+            xyz.Add(new[] { x, y, z });
+        }
+        return xyz;
+    }
+
+    /// <summary>
+    /// 2n-h-2: the triangles of a TIN over the n distinct x/y of xyz, h of them on the hull.
+    /// </summary>
+    public static int expected_triangles(List<double[]> xyz)
+    {
+        List<double[]> distinct = xyz.GroupBy(p => (p[0], p[1])).Select(g => g.First()).ToList();
+        Func<double[], double[], double[], double> orient = (a, b, c) => (b[0] - a[0]) * (c[1] - a[1]) - (b[1] - a[1]) * (c[0] - a[0]);
+        int hull = distinct.Count(p => distinct.Any(q => q != p && distinct.All(r => orient(p, q, r) >= 0)));
+        return 2 * distinct.Count - hull - 2;
+    }
+
     static double orient(double[,] xy, uint a, uint b, uint c)
     {
         return (xy[b, 0] - xy[a, 0]) * (xy[c, 1] - xy[a, 1]) - (xy[b, 1] - xy[a, 1]) * (xy[c, 0] - xy[a, 0]);
@@ -79,9 +102,8 @@ public unsafe class tinner_tests
         List<uint[]> tris = triangles(tinner);
         List<uint> distinct = Enumerable.Range(0, 100).Select(ii => (uint)ii)
             .GroupBy(ii => (xy[ii, 0], xy[ii, 1])).Select(g => g.First()).ToList();
-        int hull = distinct.Count(p => distinct.Any(q => q != p && distinct.All(r => orient(xy, p, q, r) >= 0)));
 
-        Assert.Equal(2 * distinct.Count - hull - 2, tris.Count);
+        Assert.Equal(expected_triangles(points(tinner)), tris.Count);
         foreach (uint[] tri in tris)
         {
             Assert.True(orient(xy, tri[0], tri[1], tri[2]) > 0);

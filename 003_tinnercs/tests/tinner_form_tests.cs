@@ -26,18 +26,6 @@ public class tinner_form_tests
         return form;
     }
 
-    static List<double[]> points(tinner_class tinner)
-    {
-        List<double[]> xyz = new List<double[]>();
-        for (uint ii = 0; ii < tinner.num_points; ii++)
-        {
-            double x = 0, y = 0, z = 0;
-            tinner.get_point(ii, ref x, ref y, ref z);
-            xyz.Add(new[] { x, y, z });
-        }
-        return xyz;
-    }
-
     [Fact]
     public void generate_points_puts_a_hundred_in_the_picture_box_and_turns_make_tin_on()
     {
@@ -49,7 +37,7 @@ public class tinner_form_tests
 
             field<Button>(form, "getpoints_button").PerformClick();
             Rectangle box = field<PictureBox>(form, "plot_box").ClientRectangle;
-            List<double[]> xyz = points(field<tinner_class>(form, "tinner"));
+            List<double[]> xyz = tinner_tests.points(field<tinner_class>(form, "tinner"));
 
             Assert.True(maketin.Enabled);
             Assert.False(print.Enabled);
@@ -67,13 +55,10 @@ public class tinner_form_tests
             tinner_class tinner = field<tinner_class>(form, "tinner");
             field<Button>(form, "getpoints_button").PerformClick();
             maketin.PerformClick();
-            List<double[]> distinct = points(tinner).GroupBy(p => (p[0], p[1])).Select(g => g.First()).ToList();
-            Func<double[], double[], double[], double> orient = (a, b, c) => (b[0] - a[0]) * (c[1] - a[1]) - (b[1] - a[1]) * (c[0] - a[0]);
-            int hull = distinct.Count(p => distinct.Any(q => q != p && distinct.All(r => orient(p, q, r) >= 0)));
             List<uint[]> tris = tinner_tests.triangles(tinner);
 
             Assert.True(print.Enabled);
-            Assert.Equal(2 * distinct.Count - hull - 2, tris.Count);
+            Assert.Equal(tinner_tests.expected_triangles(tinner_tests.points(tinner)), tris.Count);
             maketin.PerformClick();
             Assert.Equal(tris, tinner_tests.triangles(tinner));
             field<Button>(form, "getpoints_button").PerformClick();

@@ -18,26 +18,6 @@ Public Class tinner_form_tests
         Return GetType(tinner_form).GetField("tinner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form)
     End Function
 
-    Private Shared Function points(ByVal tin As tinner_class) As List(Of Double())
-        Dim xyz As New List(Of Double())
-        For i As Integer = 0 To tin.num_points - 1
-            Dim x As Double = 0, y As Double = 0, z As Double = 0
-            tin.get_point(i, x, y, z)
-            xyz.Add(New Double() {x, y, z})
-        Next
-        Return xyz
-    End Function
-
-    Private Shared Function triangles(ByVal tin As tinner_class) As List(Of UInteger())
-        Dim tris As New List(Of UInteger())
-        Dim a As UInteger = 0, b As UInteger = 0, c As UInteger = 0
-        For i As Integer = 0 To tin.num_triangles - 1
-            Assert.Equal(1, tin.get_triangle_indexes(i, a, b, c))
-            tris.Add(New UInteger() {a, b, c})
-        Next
-        Return tris
-    End Function
-
     <Fact>
     Public Sub generate_points_puts_a_hundred_in_the_picture_box_and_turns_make_tin_on()
         Using form As tinner_form = shown_form()
@@ -47,7 +27,7 @@ Public Class tinner_form_tests
 
             CType(control(form, "getpoints_button"), Button).PerformClick()
             Dim box As Rectangle = control(form, "plot_box").ClientRectangle
-            Dim xyz As List(Of Double()) = points(tinner(form))
+            Dim xyz As List(Of Double()) = tinner_tests.points(tinner(form))
 
             Assert.True(maketin.Enabled)
             Assert.False(print.Enabled)
@@ -63,19 +43,16 @@ Public Class tinner_form_tests
             Dim tin As tinner_class = tinner(form)
             CType(control(form, "getpoints_button"), Button).PerformClick()
             maketin.PerformClick()
-            Dim distinct As List(Of Double()) = points(tin).GroupBy(Function(p) Tuple.Create(p(0), p(1))).Select(Function(g) g.First()).ToList()
-            Dim orient As Func(Of Double(), Double(), Double(), Double) = Function(a, b, c) (b(0) - a(0)) * (c(1) - a(1)) - (b(1) - a(1)) * (c(0) - a(0))
-            Dim hull As Integer = distinct.Where(Function(p) distinct.Any(Function(q) q IsNot p AndAlso distinct.All(Function(r) orient(p, q, r) >= 0))).Count()
-            Dim tris As List(Of UInteger()) = triangles(tin)
+            Dim tris As List(Of UInteger()) = tinner_tests.triangles(tin)
 
             Assert.True(print.Enabled)
-            Assert.Equal(2 * distinct.Count - hull - 2, tris.Count)
+            Assert.Equal(tinner_tests.expected_triangles(tinner_tests.points(tin)), tris.Count)
             Using grx As Graphics = Graphics.FromImage(plot)
                 GetType(tinner_form).GetMethod("plot_box_Paint", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, New Object() {form, New PaintEventArgs(grx, New Rectangle(0, 0, 600, 400))})
             End Using
             Assert.Contains(Color.Red.ToArgb(), Enumerable.Range(0, 600 * 400).Select(Function(i) plot.GetPixel(i Mod 600, i \ 600).ToArgb()))
             maketin.PerformClick()
-            Assert.Equal(tris, triangles(tin))
+            Assert.Equal(tris, tinner_tests.triangles(tin))
             CType(control(form, "getpoints_button"), Button).PerformClick()
             Assert.False(print.Enabled)
         End Using
