@@ -951,7 +951,7 @@ internal unsafe partial class Module1
     {
         double* cube = (double*)Z;
         double area = cube[6] * cube[7];
-        double edge = Math.Sqrt(area * newWdivH);
+        double edge = Math.Sqrt(area / newWdivH);
         if (edge == 0)
         {
             edge = 1e-200;
@@ -1035,12 +1035,18 @@ internal unsafe partial class Module1
 
     internal static void FreePList(plist_class* Space)
     {
+        delete((void*)*(int*)((byte*)Space + 80));
         *(int*)((byte*)Space + 80) = 0;
         *(int*)Space = 0;
     }
 
     internal static VectT* FreeSortVect(VectT* Vec)
     {
+        if (Vec != null)
+        {
+            delete((void*)*(int*)((byte*)Vec + 8));
+            delete(Vec);
+        }
         return null;
     }
 
@@ -1112,6 +1118,7 @@ internal unsafe partial class Module1
     {
         if (*(int*)((byte*)p + 4) != 0)
         {
+            delete((void*)*(int*)((byte*)p + 4));
             *(int*)((byte*)p + 4) = 0;
         }
         *(int*)p = 0;
@@ -1184,6 +1191,7 @@ internal unsafe partial class Module1
 
     internal static void FreeLine(lineT* line)
     {
+        delete(line);
     }
 
     internal static void TraceWallLoop(brickT* loop_wall, plist_class* points, int color)
@@ -1284,7 +1292,9 @@ internal unsafe partial class Module1
         {
             do
             {
+                brickT* freed = wall;
                 wall = (brickT*)*(int*)((byte*)wall + 4);
+                delete(freed);
             }
             while (wall != loop_wall);
         }
@@ -1293,6 +1303,7 @@ internal unsafe partial class Module1
 
     internal static void* DestroyPList(plist_class* list, uint flags)
     {
+        delete((void*)*(int*)((byte*)list + 80));
         *(int*)((byte*)list + 80) = 0;
         *(int*)list = 0;
         if ((flags & 1) != 0)

@@ -451,7 +451,7 @@ internal static void FlipCubeDim(CubeT *bx, int dimension)
 	 swap=bx->OriginPt[dimension];
 	 bx->OriginPt[dimension]=bx->EndPt[dimension];
 	 bx->EndPt[dimension]=swap;
-	 SetBoxWH(bx);
+	 SetCubeSz(bx);
 }
 
 
@@ -480,7 +480,7 @@ internal static void AreaFit2d(CubeT *Z, double newWdivH)
 	 double  oldxydif;
 
 	 oldxydif=Z->whd[0]*Z->whd[1];
-	 newY=sqrt(oldxydif*newWdivH);
+	 newY=sqrt(oldxydif/newWdivH);
 	 if(newY==0)
 		{
 		 newY=SMALLEST_FLOAT;
@@ -605,6 +605,11 @@ internal static void FreePList(plist_class *Space)
 
 internal static VectT *FreeSortVect(VectT *Vec)
 {
+   if(Vec != null)
+   {
+      delete(Vec->Vect);
+      delete(Vec);
+   }
    return (VectT *)0;
 }
 
@@ -737,6 +742,7 @@ internal static void freepoly(polyT *p)
 {
      if(p->points != null)
      {
+	     delete(p->points);
 	     p->points = null;
      }
      p->sizeactual=0;
@@ -799,6 +805,7 @@ internal static lineT *line_create(uint pdex1, uint pdex2, lstateT state)
 
 internal static void line_free(lineT *line)
 {
+   delete(line);
 }
 
 /* Adds line to the list of lines that start at its point mate, the leaf of line_tree at that key. */
@@ -963,7 +970,9 @@ internal static brickT *wall_prev(brickT *loop_wall)
 	{
 	   do
 	   {
-		   vertex=vertex->next;
+		   ret=vertex->next;
+		   delete(vertex);
+		   vertex=ret;
 	   } while(vertex != loop_wall);
 	}
 
@@ -973,6 +982,7 @@ internal static brickT *wall_prev(brickT *loop_wall)
 
 internal static void *plist_destroy(plist_class *Space, uint flag)
 {
+    delete(Space->pt);
     ResetPList(Space);
     if((flag & 1) != 0) delete(Space);
 	return (void *)Space;

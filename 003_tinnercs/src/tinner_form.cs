@@ -304,6 +304,7 @@ namespace tinner_cs
 			textform t = new textform(print_triangles(tinner));
 			
 			t.ShowDialog(this);
+			t.Dispose();
 			
 			
 		}

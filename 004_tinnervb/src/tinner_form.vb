@@ -166,6 +166,7 @@ Partial Public Class tinner_form
         Dim tex As New textform(print_triangles(tinner))
         ' ShowDialog keeps the main form blocked until the text window closes.
         tex.ShowDialog(Me)
+        tex.Dispose()
 
     End Sub
 

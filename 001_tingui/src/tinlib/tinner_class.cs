@@ -211,6 +211,7 @@ public class tinner_class : IDisposable
         if (position != null)
         {
             position->numpoints = 0;
+            Module1.delete((void*)root->points);
             root->points = (XYZType*)((void*)0);
 
             var
@@ -227,7 +228,11 @@ public class tinner_class : IDisposable
         if (anchor != null)
         {
             do
+            {
+                brickT* freed = circle_node;
                 circle_node = circle_node->next;
+                Module1.delete((void*)freed);
+            }
             while ((circle_node == anchor) is not true);
         }
 
@@ -331,7 +336,7 @@ public class tinner_class : IDisposable
 
     /// <summary>
     /// Unlinks the head node loop_wall from the ring, passes its line to Module1.iu with line_tree,
-    /// and makes the following node the new head.
+    /// frees the node and makes the following node the new head, or null if it was the only one.
     /// </summary>
     unsafe void PopLine()
     {
@@ -351,7 +356,8 @@ public class tinner_class : IDisposable
         stone->next = previous;
         previous->prev = stone;
         Module1.iu(this.line_tree, charlie);
-        this.loop_wall = previous;
+        Module1.delete((void*)brick_wall);
+        this.loop_wall = (previous == brick_wall) ? null : previous;
 
         return;
     }

@@ -238,7 +238,6 @@ namespace tinlib
                 lineT* edge;
                 triT* tri;
                 int apex;
-                loop_wall = loop_wall->next;
                 edge = loop_wall->line;
                 PopLine();
                 if(edge->state!=lstateT.open) continue;
@@ -346,13 +345,13 @@ namespace tinlib
                    newbrick->next = tbox;
                    newbrick->prev = vbox;
                 }
-                this.loop_wall = vox;
+                this.loop_wall = newbrick;
                 return;
             }
         }
         /// <summary>
-        /// Joins the neighbours of the brick at loop_wall, deletes that brick's line from line_tree
-        /// and makes the previous brick the new loop_wall.
+        /// Joins the neighbours of the brick at loop_wall, deletes that brick's line from line_tree,
+        /// frees the brick and makes the previous brick the new loop_wall.
         /// </summary>
         private unsafe void PopLine() {
             {
@@ -365,6 +364,7 @@ namespace tinlib
                   coix = wall->prev;
                   cell->prev = coix;
                   coix->next = cell;
+                  Module1.delete((void*)wall);
                   wall = coix;
                }
                Module1.flexray_delete(this.line_tree, tran);
