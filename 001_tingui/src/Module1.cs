@@ -711,7 +711,7 @@ internal unsafe partial class Module1
     {
         if (topnode != null && *(byte*)topnode > 0)
         {
-            hk((flexelT*)*(int*)((byte*)topnode + 4), 0, leafkill);
+            flexray_free_nodes((flexelT*)*(int*)((byte*)topnode + 4), 0, leafkill);
             *(int*)((byte*)topnode + 4) = 0;
             *(sbyte*)topnode = 0;
         }

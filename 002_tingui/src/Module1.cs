@@ -141,9 +141,9 @@ unsafe partial class Module1
     {
 	    if(topnode != null && topnode->sz>0)
 	    {
-		    fl(topnode->RealSz, 0, leafkill);
+		    flexray_free_nodes(topnode->kids, 0, leafkill);
 		    topnode->sz=0;
-		    topnode->RealSz=0;
+		    topnode->kids=0;
 	    }
 
 	return;
@@ -156,7 +156,7 @@ internal static void *flexray_lookup(flexelT *topnode, uint key)
   flexelT *lookloc = topnode;
   while (true)
     {
-      nint children = lookloc->RealSz;
+      nint children = lookloc->kids;
       if (children == 0)
         {
           break;
@@ -168,14 +168,14 @@ internal static void *flexray_lookup(flexelT *topnode, uint key)
           break;
         }
     }
-  return (void *)lookloc->RealSz;
+  return (void *)lookloc->kids;
 }
 
 
 /* Frees the 256 nodes at node and all below them; at level 4 node is a leaf, handed to leafkill. */
-internal static void fl(nint node, int level, delegate*<void*, void> leafkill)
+internal static void flexray_free_nodes(nint node, int level, delegate*<void*, void> leafkill)
 {
-  flexelT *kids = (flexelT *)node;
+  flexelT *nodes = (flexelT *)node;
   int i;
 
   if(level == 4)
@@ -185,9 +185,9 @@ internal static void fl(nint node, int level, delegate*<void*, void> leafkill)
     }
   for(i=0; i<256; i++)
     {
-      if(kids[i].RealSz != 0) fl(kids[i].RealSz, level+1, leafkill);
+      if(nodes[i].kids != 0) flexray_free_nodes(nodes[i].kids, level+1, leafkill);
     }
-  delete(kids);
+  delete(nodes);
 }
 
 
@@ -199,13 +199,13 @@ internal static void flexray_insert(flexelT *topnode, uint key, void *newleaf)
 
   for(level=0; level<4; level++)
     {
-      if(node->RealSz == 0)
+      if(node->kids == 0)
         {
-          node->RealSz = (nint)memset(operator_new(bytes), 0, bytes);
+          node->kids = (nint)memset(operator_new(bytes), 0, bytes);
         }
-      node = (flexelT *)node->RealSz + ((key >> ((3 - level) << 3)) & 255);
+      node = (flexelT *)node->kids + ((key >> ((3 - level) << 3)) & 255);
     }
-  node->RealSz = (nint)newleaf;
+  node->kids = (nint)newleaf;
   topnode->sz = 1;
 }
 
@@ -236,7 +236,7 @@ internal static void *flexray_toggle(flexelT *topnode, uint key, void *newleaf)
 internal static void flexray_init2(flexelT *topnode)
 {
   topnode->sz=0;
-  topnode->RealSz=0;
+  topnode->kids=0;
 }
 
 
@@ -246,7 +246,7 @@ internal static flexelT *flexray_create()
 
   topnode = ((flexelT *)operator_new((uint)sizeof(flexelT)));
   topnode->sz=0;
-  topnode->RealSz=0;
+  topnode->kids=0;
   return(topnode);
 }
 
@@ -898,11 +898,11 @@ internal static uint wall_count(brickT *loop_wall)
 
 internal static void lines_kill(void *lines)
 {
-	gi((linelistT *)lines);
+	linelist_free((linelistT *)lines);
 	return;
 }
 
-internal static void gi(linelistT *lines)
+internal static void linelist_free(linelistT *lines)
 {
 	delete(lines->array);
 	delete(lines);
@@ -961,7 +961,7 @@ internal static byte line_near_point(double x0, double y0, double x1, double y1,
 	return inside;
 }
 
-internal static brickT *wall_prev(brickT *loop_wall)
+internal static brickT *wall_free(brickT *loop_wall)
 {
 	brickT *vertex = loop_wall;
 	brickT *ret;

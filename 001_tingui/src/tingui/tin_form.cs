@@ -60,14 +60,14 @@ public partial class tin_form : System.Windows.Forms.Form
         sbyte* source_ptr;
         sbyte* local_pointer;
 
-        sbyte dummy;
+        sbyte current;
 
         nint
             pointer_index;
 
-        var nana = System.Runtime.InteropServices.Marshal.StringToHGlobalAnsi(managed_string);
+        var ansi_handle = System.Runtime.InteropServices.Marshal.StringToHGlobalAnsi(managed_string);
 
-        local_pointer = (sbyte*)(void*)(nint)nana;
+        local_pointer = (sbyte*)(void*)(nint)ansi_handle;
 
         source_ptr = local_pointer;
         // Keeping the distance between the two buffers lets one cursor serve both: each byte read
@@ -76,13 +76,13 @@ public partial class tin_form : System.Windows.Forms.Form
         pointer_index = (nint)unmanaged_string - (nint)local_pointer;
         do
         {
-            dummy = *source_ptr;
+            current = *source_ptr;
 
-            *((byte*)source_ptr + pointer_index) = (byte)dummy;
+            *((byte*)source_ptr + pointer_index) = (byte)current;
 
             source_ptr = (sbyte *)((byte*)source_ptr + 1);
 
-        } while (dummy != 0);
+        } while (current != 0);
 
         var y = new IntPtr(local_pointer);
         System.Runtime.InteropServices.Marshal.FreeHGlobal(y);
@@ -138,7 +138,7 @@ public partial class tin_form : System.Windows.Forms.Form
                     v2 = (uint)tri->tri_points[2];
 
                 byte*
-                    initial_y;
+                    point_bytes;
 
                 XYZType* tri_point;
 
@@ -159,21 +159,21 @@ public partial class tin_form : System.Windows.Forms.Form
 
                 // Point records are 32 bytes apart, so vertex index v lies v * 32 bytes into the
                 // point array.
-                initial_y = (byte*)tinner.points->points;
+                point_bytes = (byte*)tinner.points->points;
 
-                tri_point = (XYZType*)((v0) * 32 + initial_y);
+                tri_point = (XYZType*)((v0) * 32 + point_bytes);
 
                 tvert0xval = (tri_point->xval);
                 tvert0yval = (tri_point->yval);
                 tvert0zval = (tri_point->zval);
 
-                tri_point = (XYZType*)((v1) * 32 + initial_y);
+                tri_point = (XYZType*)((v1) * 32 + point_bytes);
 
                 tvert1xval = (tri_point->xval);
                 tvert1yval = (tri_point->yval);
                 tvert1zval = (tri_point->zval);
 
-                tri_point = (XYZType*)((v2) * 32 + initial_y);
+                tri_point = (XYZType*)((v2) * 32 + point_bytes);
 
                 tvert2xval = (tri_point->xval);
                 tvert2yval = (tri_point->yval);
@@ -223,8 +223,7 @@ public partial class tin_form : System.Windows.Forms.Form
         for (my_index = 0; 0 < numpoints; my_index += 32)
         {
             XYZType
-                *words,
-                src;
+                *point;
 
             double
                 tempy,
@@ -249,11 +248,10 @@ public partial class tin_form : System.Windows.Forms.Form
             tempz = ((randomz % 12345) / 12345.6);
 
 
-            words = (XYZType*)((byte*)tinner.points->points + my_index);
-            src = (XYZType*)(words);
-            src[0].xval = tempx;
-            src[0].yval = tempy;
-            src[0].zval = tempz;
+            point = (XYZType*)((byte*)tinner.points->points + my_index);
+            point->xval = tempx;
+            point->yval = tempy;
+            point->zval = tempz;
 
             numpoints--;
         }

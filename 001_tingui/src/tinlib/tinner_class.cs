@@ -197,27 +197,22 @@ public class tinner_class : IDisposable
     {
 
         plist_class* root;
-        flexelT* a13;
+        flexelT* line_root;
         brickT* circle_node;
         brickT* anchor;
 
         sort = null;
         paramv = null;
 
-        var
-            position = points;
-        root = position;
+        root = points;
 
-        if (position != null)
+        if (root != null)
         {
-            position->numpoints = 0;
+            root->numpoints = 0;
             Module1.delete((void*)root->points);
             root->points = (XYZType*)((void*)0);
 
-            var
-                x34 = root;
-
-            Module1.delete((void*)x34);
+            Module1.delete((void*)root);
 
             points = (plist_class*)(void*)0;
         }
@@ -238,32 +233,32 @@ public class tinner_class : IDisposable
 
         loop_wall = (brickT*)(void*)0;
 
-        a13 = line_tree;
+        line_root = line_tree;
 
-        if (a13 != null)
+        if (line_root != null)
         {
-            // Only when the root's first byte is nonzero are its kids handed to Module1.hk, after
-            // which both kids and that byte are cleared.
-            if (*(byte*)a13 > 0)
+            // Only when the root's first byte is nonzero are its kids handed to
+            // Module1.flexray_free_nodes, after which both kids and that byte are cleared.
+            if (*(byte*)line_root > 0)
             {
-                Module1.hk(a13->kids, 0, &Module1.im);
-                a13->kids = null;
-                *(byte*)a13 = 0;
+                Module1.flexray_free_nodes(line_root->kids, 0, &Module1.lines_kill);
+                line_root->kids = null;
+                *(byte*)line_root = 0;
             }
 
             line_tree = (flexelT*)(void*)0;
         }
 
         {
-            var an = tri_tree;
+            var tri_root = tri_tree;
 
-            if (an != null)
+            if (tri_root != null)
             {
-                if (*(byte*)an > 0)
+                if (*(byte*)tri_root > 0)
                 {
-                    Module1.hk(an->kids, 0, &Module1.iv);
-                    an->kids = (flexelT*)((void*)0);
-                    *(byte*)an = 0;
+                    Module1.flexray_free_nodes(tri_root->kids, 0, &Module1.FreeTriangle);
+                    tri_root->kids = (flexelT*)((void*)0);
+                    *(byte*)tri_root = 0;
                 }
 
                 tri_tree = (flexelT*)(void*)0;
@@ -311,53 +306,54 @@ public class tinner_class : IDisposable
 
 
     /// <summary>
-    /// Passes newline to Module1.it with line_tree, then wraps it in a new brickT and links that
-    /// node just before loop_wall, at the tail of the ring; loop_wall itself stays the head.
+    /// Passes newline to Module1.shovel_line with line_tree, then wraps it in a new brickT and links
+    /// that node just before loop_wall, at the tail of the ring; loop_wall itself stays the head.
     /// </summary>
     unsafe void PushLine(lineT* newline)
     {
-        Module1.it(this.line_tree, newline);
+        Module1.shovel_line(this.line_tree, newline);
 
-        var walla = (brickT*)Module1.@new( (uint)sizeof(brickT));
-        walla->line = newline;
+        var newbrick = (brickT*)Module1.OperatorNew( (uint)sizeof(brickT));
+        newbrick->line = newline;
 
-        var stone = this.loop_wall;
-        var mud = stone->prev;
-        mud->next = walla;
+        var head = this.loop_wall;
+        var tail = head->prev;
+        tail->next = newbrick;
 
-        stone->prev = walla;
-        walla->prev = mud;
-        walla->next = stone;
-        this.loop_wall = stone;
+        head->prev = newbrick;
+        newbrick->prev = tail;
+        newbrick->next = head;
+        this.loop_wall = head;
 
         return;
     }
 
 
     /// <summary>
-    /// Unlinks the head node loop_wall from the ring, passes its line to Module1.iu with line_tree,
-    /// frees the node and makes the following node the new head, or null if it was the only one.
+    /// Unlinks the head node loop_wall from the ring, passes its line to Module1.flexray_delete with
+    /// line_tree, frees the node and makes the following node the new head, or null if it was the
+    /// only one.
     /// </summary>
     unsafe void PopLine()
     {
         brickT*
-            previous;
+            next_brick;
         brickT*
-            stone;
+            prev_brick;
 
         var
             brick_wall = this.loop_wall;
         var
-            charlie = brick_wall->line;
+            line = brick_wall->line;
 
-        stone = brick_wall->prev;
-        previous = brick_wall->next;
+        prev_brick = brick_wall->prev;
+        next_brick = brick_wall->next;
 
-        stone->next = previous;
-        previous->prev = stone;
-        Module1.iu(this.line_tree, charlie);
+        prev_brick->next = next_brick;
+        next_brick->prev = prev_brick;
+        Module1.flexray_delete(this.line_tree, line);
         Module1.delete((void*)brick_wall);
-        this.loop_wall = (previous == brick_wall) ? null : previous;
+        this.loop_wall = (next_brick == brick_wall) ? null : next_brick;
 
         return;
     }

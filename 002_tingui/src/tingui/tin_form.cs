@@ -27,14 +27,10 @@ namespace tingui
       /// unmanaged_string must have room for the whole string plus its terminator.
       /// </summary>
       public unsafe void convert_string(string managed_string, sbyte* unmanaged_string) {
-      { sbyte* egg = null;
-          IntPtr ptr;
-          IntPtr egg_ptr;
+      { IntPtr ptr;
           ptr = Marshal.StringToHGlobalAnsi(managed_string);
-          egg = (sbyte *)ptr.ToPointer();
-          Module1.strcpy(unmanaged_string, egg);
-          egg_ptr = new IntPtr(((void *)egg));
-          Marshal.FreeHGlobal(egg_ptr);
+          Module1.strcpy(unmanaged_string, (sbyte *)ptr);
+          Marshal.FreeHGlobal(ptr);
          }
       }
       public void print_triangles(tinner_class tinner) {

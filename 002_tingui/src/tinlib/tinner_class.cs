@@ -49,7 +49,7 @@ namespace tinlib
                     XYZType* base_point = ((XYZType*)(this.points->pt));/* this is just an alias for efficiency*/
                     for(jj = 0; (jj<3); jj++)
                     {
-                        cur_point = ((XYZType*)base_point + pHolder->__overloading.i[jj]);
+                        cur_point = ((XYZType*)base_point + pHolder->tri_points[jj]);
                         for(ii = 0; ii<3; ii++)
                         {
                             ((double*)(tri))[(jj*3)+ii] = ((double *)(cur_point))[ii];
@@ -77,9 +77,9 @@ namespace tinlib
                 triT* pHolder = ((triT*)(Module1.flexray_lookup(this.tri_tree, tdex)));
                 if((pHolder!=null))
                 {
-                    v0 = (uint)((uint)(pHolder->__overloading.i[0]));
-                    v1 = (uint)((uint)(pHolder->__overloading.i[1]));
-                    v2 = (uint)((uint)(pHolder->__overloading.i[2]));
+                    v0 = (uint)((uint)(pHolder->tri_points[0]));
+                    v1 = (uint)((uint)(pHolder->tri_points[1]));
+                    v2 = (uint)((uint)(pHolder->tri_points[2]));
                     moveon = 1;
                 }
                 else
@@ -168,7 +168,7 @@ namespace tinlib
             for(uint ii = (uint )0; ii<this.num_triangles; ii++)
             {
                 triT* pHolder = ((triT*)(Module1.flexray_lookup(this.tri_tree, ii)));
-                Module1.triangle_draw(this.points, pHolder->__overloading.i[0], pHolder->__overloading.i[1], pHolder->__overloading.i[2], 4);
+                Module1.triangle_draw(this.points, pHolder->tri_points[0], pHolder->tri_points[1], pHolder->tri_points[2], 4);
             }
         }
         /// <summary>
@@ -179,7 +179,7 @@ namespace tinlib
             { sort = Module1.FreeSortVect(sort);
                paramv = Module1.FreeSortVect(paramv);
                if((points!=null)) { Module1.plist_destroy(points, 1u); points = null;}
-               loop_wall = Module1.wall_prev(loop_wall);
+               loop_wall = Module1.wall_free(loop_wall);
                if((line_tree!=null)) { Module1.flexray_destroy(line_tree, (delegate*<void*, void>)(&Module1.lines_kill)); line_tree = null;};
                if((tri_tree!=null)) { Module1.flexray_destroy(tri_tree, (delegate*<void*, void>)(&Module1.triangle_free)); tri_tree = null;};
                num_triangles = (uint )0;
@@ -244,9 +244,9 @@ namespace tinlib
                 apex = find_apex(edge->mate, edge->address);
                 if(apex<0) continue;
                 tri = (triT*)(Module1.operator_new((uint)sizeof(triT)));
-                tri->__overloading.i[0] = (int)edge->mate;
-                tri->__overloading.i[1] = (int)edge->address;
-                tri->__overloading.i[2] = apex;
+                tri->tri_points[0] = (int)edge->mate;
+                tri->tri_points[1] = (int)edge->address;
+                tri->tri_points[2] = apex;
                 Module1.flexray_insert(tri_tree, num_triangles, tri);
                 num_triangles++;
                 close_or_push(edge->address, (uint)apex);
@@ -331,19 +331,17 @@ namespace tinlib
         private unsafe void PushLine(lineT* newline) {
             Module1.shovel_line(this.line_tree, newline);
             {
-                brickT * vox;
                 brickT * newbrick;
-                { newbrick = (brickT *)(Module1.operator_new((uint)sizeof(brickT)));
+                { newbrick = (brickT *)Module1.operator_new((uint)sizeof(brickT));
                    newbrick->line = newline;
                 }
-                vox = this.loop_wall;
-                { brickT* vbox; brickT* tbox;
-                   tbox = vox->next;
-                   vbox = vox;
-                   tbox->prev = newbrick;
-                   vbox->next = newbrick;
-                   newbrick->next = tbox;
-                   newbrick->prev = vbox;
+                { brickT* prev_brick; brickT* next_brick;
+                   next_brick = this.loop_wall->next;
+                   prev_brick = this.loop_wall;
+                   next_brick->prev = newbrick;
+                   prev_brick->next = newbrick;
+                   newbrick->next = next_brick;
+                   newbrick->prev = prev_brick;
                 }
                 this.loop_wall = newbrick;
                 return;
@@ -356,18 +354,18 @@ namespace tinlib
         private unsafe void PopLine() {
             {
                brickT * wall;
-               lineT * tran;
+               lineT * line;
                wall = this.loop_wall;
-               tran = wall->line;
-               { brickT* cell; brickT* coix;
-                  cell = wall->next;
-                  coix = wall->prev;
-                  cell->prev = coix;
-                  coix->next = cell;
-                  Module1.delete((void*)wall);
-                  wall = coix;
+               line = wall->line;
+               { brickT* next_brick; brickT* prev_brick;
+                  next_brick = wall->next;
+                  prev_brick = wall->prev;
+                  next_brick->prev = prev_brick;
+                  prev_brick->next = next_brick;
+                  Module1.delete(wall);
+                  wall = prev_brick;
                }
-               Module1.flexray_delete(this.line_tree, tran);
+               Module1.flexray_delete(this.line_tree, line);
                {
                   this.loop_wall = wall;
                }

@@ -32,14 +32,14 @@ namespace tinlib
     }
 
     /// <summary>
-    /// A node of the 4-level, 256-way tree keyed by the bytes of a uint. RealSz points to the
+    /// A node of the 4-level, 256-way tree keyed by the bytes of a uint. kids points to the
     /// next level's 256 nodes, or in the last level to the leaf; sz is nonzero while the tree
     /// below a top node holds anything.
     /// </summary>
     public struct flexelT
     {
         public byte sz;
-        public nint RealSz;
+        public nint kids;
     }
 
     /// <summary>
@@ -83,13 +83,9 @@ namespace tinlib
     /// <summary>
     /// A triangle: three point indexes in counterclockwise order.
     /// </summary>
-    public struct triT
+    public unsafe struct triT
     {
-        public unsafe struct indexes
-        {
-            public fixed int i[3];
-        }
-        public indexes __overloading;
+        public fixed int tri_points[3];
     }
 
     /// <summary>
