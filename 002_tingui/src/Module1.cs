@@ -550,8 +550,8 @@ internal static void SetFrame(CubeT *Wn, CubeT *Vw, FrameT *Fr)
      int Cn;
      double Wdth;
 
-     memcpy(Fr, Wn, 72);
-     memcpy((double *)Fr+9, Vw, 72);
+     memcpy(Fr, Wn, (uint)sizeof(CubeT));
+     memcpy(Fr->offset, Vw, (uint)sizeof(CubeT));
 
      for(Cn=DIM_X; Cn<DIM_W; Cn++)
 	{
@@ -723,7 +723,7 @@ internal static void create_blank_poly(polyT *p, int numofsides)
     sz = (uint)numofsides;
 
     if(sz<268435456)
-      os = sz*16;
+      os = sz*(uint)sizeof(xyT);
     else
       os = uint.MaxValue;
 
@@ -734,7 +734,7 @@ internal static void create_blank_poly(polyT *p, int numofsides)
 
 internal static void realloc_poly(polyT *p, int numofsides)
 {
-   p->points=((xyT *)realloc(p->points, (uint)(numofsides*16)));
+   p->points=((xyT *)realloc(p->points, (uint)(numofsides*sizeof(xyT))));
 }
 
 
@@ -794,7 +794,7 @@ internal static lineT *line_create(uint pdex1, uint pdex2, lstateT state)
 {
    lineT *linestruct;
    
-   linestruct=((lineT *)operator_new(12));
+   linestruct=((lineT *)operator_new((uint)sizeof(lineT)));
    
    linestruct->address = pdex2;
    linestruct->mate = pdex1;
@@ -1015,13 +1015,11 @@ internal static long time64(long* _Time)
 [STAThreadAttribute]
 internal static int Main(string[] args)
 {
-	int ret_main;
 	Application.EnableVisualStyles();
         Application.SetCompatibleTextRenderingDefault(false);
         Application.Run(new tin_form());
 
-	ret_main = 0;
-	return(ret_main);
+	return 0;
 }
 
 

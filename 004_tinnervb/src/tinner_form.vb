@@ -130,10 +130,10 @@ Partial Public Class tinner_form
     Private Sub plot_triangles(ByVal grx As Graphics)
         REM Plot triangles from the information stored in the tinner class
 
-        Dim a As Object = 0, b As Object = 0, c As UInteger = 0
-        Dim ax As Object = 0.0, ay As Object = 0.0, az As Object = 0.0
-        Dim bx As Object = 0.0, by As Object = 0.0, bz As Object = 0.0
-        Dim cx As Object = 0.0, cy As Object = 0.0, cz As Double = 0.0
+        Dim a As UInteger = 0, b As UInteger = 0, c As UInteger = 0
+        Dim ax As Double = 0.0, ay As Double = 0.0, az As Double = 0.0
+        Dim bx As Double = 0.0, by As Double = 0.0, bz As Double = 0.0
+        Dim cx As Double = 0.0, cy As Double = 0.0, cz As Double = 0.0
         Dim sb As New System.Text.StringBuilder()
         Console.WriteLine("tinner.num_triangles:{0}.", tinner.num_triangles)
         Dim red_pen As Pen = Pens.Red
@@ -179,10 +179,10 @@ Partial Public Class tinner_form
         REM description of each given triangle, in a textform that looks
         REM like a standalone window.
 
-        Dim a As Object = 0, b As Object = 0, c As UInteger = 0
-        Dim ax As Object = 0.0, ay As Object = 0.0, az As Object = 0.0
-        Dim bx As Object = 0.0, by As Object = 0.0, bz As Object = 0.0
-        Dim cx As Object = 0.0, cy As Object = 0.0, cz As Double = 0.0
+        Dim a As UInteger = 0, b As UInteger = 0, c As UInteger = 0
+        Dim ax As Double = 0.0, ay As Double = 0.0, az As Double = 0.0
+        Dim bx As Double = 0.0, by As Double = 0.0, bz As Double = 0.0
+        Dim cx As Double = 0.0, cy As Double = 0.0, cz As Double = 0.0
         Dim sb As New System.Text.StringBuilder()
         Console.WriteLine("tinner.num_triangles:{0}.", tinner.num_triangles)
         For i As Integer = 0 To tinner.num_triangles - 1 Step 1

@@ -36,12 +36,11 @@ namespace tingui
       public void print_triangles(tinner_class tinner) {
       { 
          Double x1 = 0, y1 = 0, z1 = 0, x2 = 0, y2 = 0, z2 = 0, x3 = 0, y3 = 0, z3 = 0;
-         uint v0 = 0, v1 = 0, v2 = 0; string s = null;
-         s = string.Empty;
+         uint v0 = 0, v1 = 0, v2 = 0; string s = string.Empty;
          Console.WriteLine("tinner->num_triangles:{0}.", tinner.num_triangles);
          // A triangle whose lookup fails is reported on the console and left out of the text, so
          // the box can list fewer lines than num_triangles.
-         for(uint ii = (uint )0; ii<tinner.num_triangles; ii++){
+         for(uint ii = 0; ii<tinner.num_triangles; ii++){
             if(tinner.get_triangle_indexes(ii, ref v0, ref v1, ref v2) != 0){
                tinner.get_point(v0, ref x1, ref y1, ref z1);
                tinner.get_point(v1, ref x2, ref y2, ref z2);

@@ -46,10 +46,10 @@ namespace tinlib
                     XYZType* cur_point;
                     // Each stored index is an offset in XYZType records, not in doubles, and each
                     // record is copied as three contiguous doubles in x, y, z order.
-                    XYZType* base_point = ((XYZType*)(this.points->pt));/* this is just an alias for efficiency*/
+                    XYZType* base_point = this.points->pt;/* this is just an alias for efficiency*/
                     for(jj = 0; (jj<3); jj++)
                     {
-                        cur_point = ((XYZType*)base_point + pHolder->tri_points[jj]);
+                        cur_point = base_point + pHolder->tri_points[jj];
                         for(ii = 0; ii<3; ii++)
                         {
                             ((double*)(tri))[(jj*3)+ii] = ((double *)(cur_point))[ii];
@@ -77,9 +77,9 @@ namespace tinlib
                 triT* pHolder = ((triT*)(Module1.flexray_lookup(this.tri_tree, tdex)));
                 if((pHolder!=null))
                 {
-                    v0 = (uint)((uint)(pHolder->tri_points[0]));
-                    v1 = (uint)((uint)(pHolder->tri_points[1]));
-                    v2 = (uint)((uint)(pHolder->tri_points[2]));
+                    v0 = (uint)pHolder->tri_points[0];
+                    v1 = (uint)pHolder->tri_points[1];
+                    v2 = (uint)pHolder->tri_points[2];
                     moveon = 1;
                 }
                 else
@@ -127,7 +127,7 @@ namespace tinlib
         /// </summary>
         public unsafe void set_point(uint pdex, double xval, double yval, double zval) {
             XYZType * result;
-            { result = (XYZType *)(this.points->pt) + pdex;
+            { result = this.points->pt + pdex;
                (result->x) = xval;
                (result->y) = yval;
                (result->z) = zval;
@@ -138,7 +138,7 @@ namespace tinlib
         /// </summary>
         public unsafe void get_point(uint pdex, ref double xval, ref double yval, ref double zval) {
             XYZType * result;
-            { result = (XYZType *)(this.points->pt) + pdex;
+            { result = this.points->pt + pdex;
                xval = result->x;
                yval = result->y;
                zval = result->z;
@@ -151,13 +151,13 @@ namespace tinlib
                 // clear.
                 if((this.points!=null))
                 {
-                    count = (uint)((uint)(this.points->max));
+                    count = (uint)this.points->max;
                 }
                 else
                 {
                     count = 0;
                 }
-                return (uint)count;
+                return count;
             }
         } }
         /// <summary>
@@ -165,7 +165,7 @@ namespace tinlib
         /// every number below num_triangles to resolve in tri_tree.
         /// </summary>
         public unsafe void draw_triangles() {
-            for(uint ii = (uint )0; ii<this.num_triangles; ii++)
+            for(uint ii = 0; ii<this.num_triangles; ii++)
             {
                 triT* pHolder = ((triT*)(Module1.flexray_lookup(this.tri_tree, ii)));
                 Module1.triangle_draw(this.points, pHolder->tri_points[0], pHolder->tri_points[1], pHolder->tri_points[2], 4);
@@ -180,9 +180,9 @@ namespace tinlib
                paramv = Module1.FreeSortVect(paramv);
                if((points!=null)) { Module1.plist_destroy(points, 1u); points = null;}
                loop_wall = Module1.wall_free(loop_wall);
-               if((line_tree!=null)) { Module1.flexray_destroy(line_tree, (delegate*<void*, void>)(&Module1.lines_kill)); line_tree = null;};
-               if((tri_tree!=null)) { Module1.flexray_destroy(tri_tree, (delegate*<void*, void>)(&Module1.triangle_free)); tri_tree = null;};
-               num_triangles = (uint )0;
+               if((line_tree!=null)) { Module1.flexray_destroy(line_tree, &Module1.lines_kill); line_tree = null;};
+               if((tri_tree!=null)) { Module1.flexray_destroy(tri_tree, &Module1.triangle_free); tri_tree = null;};
+               num_triangles = 0;
             }
         }
         /// <summary>
@@ -196,15 +196,15 @@ namespace tinlib
             uint ii, jj, seed = 0, mate = 0;
             double best = -1, dist;
             border_segment_max = max;
-            if((tri_tree==null)) tri_tree = Module1.flexray_create(); else Module1.flexray_destroy(tri_tree, (delegate*<void*, void>)(&Module1.triangle_free));
-            if((line_tree==null)) line_tree = Module1.flexray_create(); else Module1.flexray_destroy(line_tree, (delegate*<void*, void>)(&Module1.lines_kill));
+            if((tri_tree==null)) tri_tree = Module1.flexray_create(); else Module1.flexray_destroy(tri_tree, &Module1.triangle_free);
+            if((line_tree==null)) line_tree = Module1.flexray_create(); else Module1.flexray_destroy(line_tree, &Module1.lines_kill);
             if((loop_wall==null))
             { loop_wall = (brickT *)(Module1.operator_new((uint)sizeof(brickT)));
                loop_wall->line = null;
                loop_wall->next = loop_wall;
                loop_wall->prev = loop_wall;
             }
-            num_triangles = (uint )0;
+            num_triangles = 0;
             if(n==0) return;
             sort = Module1.CreateSortVect((int)n);
             paramv = Module1.CreateSortVect((int)n);
