@@ -62,10 +62,10 @@ namespace tingui
       }
       public unsafe void generate_random_points(tinner_class tinner, int numpoints) {
       { 
-         long rsd = Module1.time(null);
-         int ii; double per;double yk;double xk;
+         long seed = Module1.time(null);
+         int ii; double zk;double yk;double xk;
          // Seeding from the clock gives each run a different point set.
-         Module1.srand((uint)rsd);
+         Module1.srand((uint)seed);
          // The list must hold numpoints entries before set_point writes indexes 0 to numpoints-1.
          tinner.allocate_points(numpoints);
          // rand()%12345 gives 0 to 12344, and dividing by 12345.6 gives a fraction below 1. x and
@@ -73,8 +73,8 @@ namespace tingui
          // just under 1.
          for(ii = 0; ii<numpoints; ii++){xk = (100*(Module1.rand()%12345)/12345.6 );
           yk = (100*(Module1.rand()%12345)/12345.6 );
-          per = (0+(Module1.rand()%12345)/12345.6 );
-          tinner.set_point((uint)ii, xk, yk, per);
+          zk = (0+(Module1.rand()%12345)/12345.6 );
+          tinner.set_point((uint)ii, xk, yk, zk);
          }
          return;}
       }
